@@ -130,7 +130,7 @@ Public Class AlertingAgent
             ' wins.
             If Not ConfigurationDirectoryLoaded Then
 
-                Dim RegistryKey As Microsoft.Win32.RegistryKey = Registry.LocalMachine.OpenSubKey("Software\PriraTo\" & "Alerter")
+                Dim RegistryKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\PriraTo\" & "Alerter")
                 If RegistryKey IsNot Nothing Then
                     Dim ConfigurationDirectoryValue As String = CStr(RegistryKey.GetValue("Configuration Directory"))
                     ' A missing key or an empty value keeps the previous directory, which

@@ -142,7 +142,7 @@ Imports System.Runtime.Serialization
     End Property
 
     Public Sub AddGroup(Group As MonitoringGroup)
-        GroupsLock.AcquireWriterLock(Threading.Timeout.Infinite)
+        GroupsLock.AcquireWriterLock(System.Threading.Timeout.Infinite)
         Try
             Groups.Add(Group)
         Finally
@@ -161,7 +161,7 @@ Imports System.Runtime.Serialization
     End Sub
 
     Public Sub RemoveGroup(Group As MonitoringGroup)
-        GroupsLock.AcquireWriterLock(Threading.Timeout.Infinite)
+        GroupsLock.AcquireWriterLock(System.Threading.Timeout.Infinite)
         Try
             Groups.Remove(Group)
         Finally
@@ -175,7 +175,7 @@ Imports System.Runtime.Serialization
     End Sub
 
     Public Function GetCurrentGroups() As List(Of MonitoringGroup)
-        GroupsLock.AcquireReaderLock(Threading.Timeout.Infinite)
+        GroupsLock.AcquireReaderLock(System.Threading.Timeout.Infinite)
         Try
             Return New List(Of MonitoringGroup)(Groups)
         Finally
@@ -184,7 +184,7 @@ Imports System.Runtime.Serialization
     End Function
 
     Public Sub AddMonitor(Monitor As Monitor)
-        MonitorsLock.AcquireWriterLock(Threading.Timeout.Infinite)
+        MonitorsLock.AcquireWriterLock(System.Threading.Timeout.Infinite)
         Try
             Monitors.Add(Monitor)
         Finally
@@ -203,7 +203,7 @@ Imports System.Runtime.Serialization
     End Sub
 
     Public Sub RemoveMonitor(Monitor As Monitor)
-        MonitorsLock.AcquireWriterLock(Threading.Timeout.Infinite)
+        MonitorsLock.AcquireWriterLock(System.Threading.Timeout.Infinite)
         Try
             Monitors.Remove(Monitor)
         Finally
@@ -218,7 +218,7 @@ Imports System.Runtime.Serialization
     End Sub
 
     Public Function GetCurrentMonitors() As List(Of Monitor)
-        MonitorsLock.AcquireReaderLock(Threading.Timeout.Infinite)
+        MonitorsLock.AcquireReaderLock(System.Threading.Timeout.Infinite)
         Try
             Return New List(Of Monitor)(Monitors)
         Finally

@@ -20,7 +20,7 @@ Imports System.Runtime.Serialization
     ''' <param name="Context"></param>
     ''' <remarks></remarks>
     <OnDeserializing()> Private Sub DeserialisationConstructor(Context As StreamingContext)
-        MachinesLock = New Threading.ReaderWriterLock
+        MachinesLock = New System.Threading.ReaderWriterLock
     End Sub
 
     <OnDeserialized()> Private Sub OnDeserialised(Context As StreamingContext)

@@ -1,0 +1,45 @@
+Namespace Global.PriraTo.Threading
+
+    ''' <summary>
+    ''' The lock a ReaderWriterLockAcquirer takes. Callers name each mode in several ways.
+    ''' </summary>
+    Public Enum AcquisitionMode
+        Reading
+        ReaderLocked = Reading
+        ReaderLock = Reading
+        Writing
+        WriteLocked = Writing
+        WriterLock = Writing
+    End Enum
+
+    ''' <summary>
+    ''' Takes a reader or writer lock on construction and releases it on Dispose, for use in a
+    ''' Using block. The timeout is in milliseconds; -1 waits without limit.
+    ''' </summary>
+    Public Class ReaderWriterLockAcquirer
+        Implements IDisposable
+
+        Private ReadOnly Lock As System.Threading.ReaderWriterLock
+        Private ReadOnly Mode As AcquisitionMode
+
+        Public Sub New(Lock As System.Threading.ReaderWriterLock, Mode As AcquisitionMode, Optional Timeout As Integer = -1)
+            Me.Lock = Lock
+            Me.Mode = Mode
+            If Mode = AcquisitionMode.Writing Then
+                Lock.AcquireWriterLock(Timeout)
+            Else
+                Lock.AcquireReaderLock(Timeout)
+            End If
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If Mode = AcquisitionMode.Writing Then
+                Lock.ReleaseWriterLock()
+            Else
+                Lock.ReleaseReaderLock()
+            End If
+        End Sub
+
+    End Class
+
+End Namespace
