@@ -220,13 +220,27 @@ Public Class MonitorHistory
     ''' <summary>
     ''' Gets the connection string for the Alerter database
     ''' </summary>
-    Private ReadOnly Property DatabaseConnectionString As String
+    Private Shared ReadOnly Property DatabaseConnectionString As String
         Get
             ' One database file holds all monitors' history. Rows are told apart by MonitorId.
             Dim DbPath As String = Path.Combine(AlertingAgent.ConfigurationDirectory.FullName, "Alerter.sdf")
             Return String.Format("Data Source={0};", DbPath)
         End Get
     End Property
+
+    ''' <summary>
+    ''' Creates the Alerter database with its MonitorHistory table, unless the database exists.
+    ''' </summary>
+    Public Shared Sub CreateDatabaseIfMissing()
+        If File.Exists(Path.Combine(AlertingAgent.ConfigurationDirectory.FullName, "Alerter.sdf")) Then Return
+        Call New SqlCeEngine(DatabaseConnectionString).CreateDatabase()
+        Using Connection As New SqlCeConnection(DatabaseConnectionString)
+            Connection.Open()
+            Using Command As New SqlCeCommand("CREATE TABLE MonitorHistory (Time DATETIME NOT NULL, MonitorId NVARCHAR(36) NOT NULL, EventType INT NOT NULL, Value NTEXT, Message NVARCHAR(100), AlertLevel INT)", Connection)
+                Command.ExecuteNonQuery()
+            End Using
+        End Using
+    End Sub
 
     ''' <summary>
     ''' Handler for when a value is changed
