@@ -7,20 +7,15 @@ Imports Xunit
 ''' </summary>
 Public Class HistoryTests
 
-    Private Shared Sub ReportAndWait(Monitor As TestMonitor, Value As Integer)
-        System.Threading.Thread.Sleep(2)
-        Monitor.Report(Value)
-    End Sub
-
     <Fact>
     Public Sub StoredEventsLoadBackAsWrittenForTheSameMonitor()
         UseNewConfigurationDirectory()
         Dim Monitor As TestMonitor = OnNewMachine(New TestMonitor)
         Monitor.History.HistoryGranularity = TimeSpan.Zero
-        ReportAndWait(Monitor, 20)
+        ReportEach(Monitor, 20)
         Assert.True(WaitUntil(Function() Monitor.AlertLevel = AlertState.Warning))
         Monitor.ReportError(New Exception("cannot read"))
-        ReportAndWait(Monitor, 5)
+        ReportEach(Monitor, 5)
         Assert.True(WaitUntil(Function() Monitor.AlertLevel = AlertState.Acceptable))
 
         Dim Written = Monitor.History.GetCurrentHistory
@@ -42,8 +37,7 @@ Public Class HistoryTests
     Public Sub ValueChangesAreKeptOncePerGranularityAndRepeatedWhenLoaded()
         UseNewConfigurationDirectory()
         Dim Monitor As TestMonitor = OnNewMachine(New TestMonitor)
-        ReportAndWait(Monitor, 6)
-        ReportAndWait(Monitor, 7)
+        ReportEach(Monitor, 6, 7)
         Assert.Equal({6}, Monitor.History.GetCurrentHistory.Select(Function(e) CInt(e.Value)))
 
         Dim Earlier As DateTime = DateTime.UtcNow.AddHours(-3.5)
@@ -71,9 +65,9 @@ Public Class HistoryTests
         Monitor.History.HistoryRetentionPeriod = TimeSpan.FromMilliseconds(300)
         Dim Purged As New List(Of MonitorHistoryEvent)
         AddHandler Monitor.History.HistoryEventPurged, Sub(Source, HistoryEvent) Purged.Add(HistoryEvent)
-        ReportAndWait(Monitor, 5)
+        ReportEach(Monitor, 5)
         System.Threading.Thread.Sleep(500)
-        ReportAndWait(Monitor, 6)
+        ReportEach(Monitor, 6)
         Assert.Equal({5}, Purged.Select(Function(e) CInt(e.Value)))
         Assert.Equal({6}, Monitor.History.GetCurrentHistory.Select(Function(e) CInt(e.Value)))
         Assert.Equal({6}, New MonitorHistory(Monitor).GetCurrentHistory.Select(Function(e) CInt(e.Value)))
@@ -90,9 +84,7 @@ Public Class HistoryTests
         Dim Mean, StandardDeviation As Double
         Assert.False(Monitor.History.GetMeanAndStandardDeviation(Mean, StandardDeviation))
         Monitor.History.HistoryGranularity = TimeSpan.Zero
-        For Each Value In {2, 4, 4, 4, 5, 5, 7, 9}
-            ReportAndWait(Monitor, Value)
-        Next
+        ReportEach(Monitor, 2, 4, 4, 4, 5, 5, 7, 9)
         Assert.True(Monitor.History.GetMeanAndStandardDeviation(Mean, StandardDeviation))
         Assert.Equal({5.0, 2.0}, {Mean, StandardDeviation})
     End Sub

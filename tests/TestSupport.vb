@@ -95,6 +95,16 @@ Public Module TestSupport
         Return Monitor
     End Function
 
+    ''' <summary>
+    ''' Reports the values one after another, a moment apart, so that each has its own time.
+    ''' </summary>
+    Public Sub ReportEach(Monitor As TestMonitor, ParamArray Values As Integer())
+        For Each Value In Values
+            System.Threading.Thread.Sleep(2)
+            Monitor.Report(Value)
+        Next
+    End Sub
+
     Public Function WaitUntil(Condition As Func(Of Boolean), Optional Seconds As Double = 15) As Boolean
         Dim Deadline As DateTime = DateTime.UtcNow.AddSeconds(Seconds)
         Do Until Condition()

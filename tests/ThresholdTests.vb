@@ -26,10 +26,7 @@ Public Class ThresholdTests
         UseNewConfigurationDirectory()
         Dim Monitor As TestMonitor = OnNewMachine(New TestMonitor)
         Monitor.History.HistoryGranularity = TimeSpan.Zero
-        For Each Value In {2, 4, 4, 4, 5, 5, 7, 9}
-            System.Threading.Thread.Sleep(2)
-            Monitor.Report(Value)
-        Next
+        ReportEach(Monitor, 2, 4, 4, 4, 5, 5, 7, 9)
         Dim Variance As New VarianceTriggerThresholds With {.AcceptableVariance = 1}
         Monitor.AddThresholds(Variance)
         Assert.True(Variance.CheckValue(2, ""))
