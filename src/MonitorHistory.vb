@@ -223,8 +223,14 @@ Public Class MonitorHistory
     Private Shared ReadOnly Property DatabaseConnectionString As String
         Get
             ' One database file holds all monitors' history. Rows are told apart by MonitorId.
-            Dim DbPath As String = Path.Combine(AlertingAgent.ConfigurationDirectory.FullName, "Alerter.sdf")
+            Dim DbPath As String = DatabasePath
             Return String.Format("Data Source={0};", DbPath)
+        End Get
+    End Property
+
+    Private Shared ReadOnly Property DatabasePath As String
+        Get
+            Return Path.Combine(AlertingAgent.ConfigurationDirectory.FullName, "Alerter.sdf")
         End Get
     End Property
 
@@ -232,7 +238,7 @@ Public Class MonitorHistory
     ''' Creates the Alerter database with its MonitorHistory table, unless the database exists.
     ''' </summary>
     Public Shared Sub CreateDatabaseIfMissing()
-        If File.Exists(Path.Combine(AlertingAgent.ConfigurationDirectory.FullName, "Alerter.sdf")) Then Return
+        If File.Exists(DatabasePath) Then Return
         Call New SqlCeEngine(DatabaseConnectionString).CreateDatabase()
         Using Connection As New SqlCeConnection(DatabaseConnectionString)
             Connection.Open()
