@@ -70,13 +70,17 @@ Imports System.Runtime.Serialization
                 Dim GroupAlertState As AlertState
                 Dim MonitorAlertState As AlertState = AlertState.Acceptable
 
-                If Monitors.Any Then
-                    MonitorAlertState = Monitors.Max(Function(Monitor) Monitor.AlertLevel)
+                ' Copies taken under the reader locks, so a monitor or group added meanwhile does
+                ' not break the enumeration.
+                Dim CurrentMonitors As List(Of Monitor) = GetCurrentMonitors()
+                If CurrentMonitors.Any Then
+                    MonitorAlertState = CurrentMonitors.Max(Function(Monitor) Monitor.AlertLevel)
                 End If
 
                 GroupAlertState = AlertState.Acceptable
-                If Groups.Any Then
-                    GroupAlertState = Groups.Max(Function(Group) Group.AlertLevel)
+                Dim CurrentGroups As List(Of MonitoringGroup) = GetCurrentGroups()
+                If CurrentGroups.Any Then
+                    GroupAlertState = CurrentGroups.Max(Function(Group) Group.AlertLevel)
                 End If
 
                 Result = CType(Math.Max(CInt(MonitorAlertState), CInt(GroupAlertState)), AlertState)

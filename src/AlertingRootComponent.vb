@@ -41,8 +41,11 @@ Imports System.Runtime.Serialization
         Get
             Dim Result As AlertState = AlertState.Acceptable
 
-            If MonitoredMachines.Any Then
-                Result = MonitoredMachines.Max(Function(Machine) Machine.AlertLevel)
+            ' A copy taken under the reader lock, so a machine added meanwhile does not break the
+            ' enumeration.
+            Dim CurrentMachines As List(Of Machine) = GetCurrentMachines()
+            If CurrentMachines.Any Then
+                Result = CurrentMachines.Max(Function(Machine) Machine.AlertLevel)
             End If
             Return CType(IIf(Enabled, Result, AlertState.Acceptable), AlertState)
         End Get

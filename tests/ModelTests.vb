@@ -73,6 +73,17 @@ Public Class ModelTests
         Group.Enabled = True
         Monitor.Report(20)
         Assert.True(WaitUntil(Function() Root.AlertLevel = AlertState.Warning))
+        Dim Adding = System.Threading.Tasks.Task.Run(
+            Sub()
+                For Count As Integer = 1 To 3000
+                    Root.AddMachine(New Machine)
+                    Machine.AddGroup(New MonitoringGroup)
+                Next
+            End Sub)
+        Do Until Adding.IsCompleted
+            Assert.Equal(AlertState.Warning, Root.AlertLevel)
+        Loop
+        Adding.Wait()
         Machine.Enabled = False
         Assert.False(Group.Enabled)
         Assert.False(Monitor.Enabled)
