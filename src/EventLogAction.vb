@@ -74,7 +74,9 @@ Public Class EventLogAction
     Protected Overrides Sub ExecuteHook(Subject As String, Message As String)
         ' Subject and message are joined with a colon. For example, "Disk" and "Low" become
         ' "Disk: Low".
-        EventLog.WriteEntry(Source, String.Format("{0}: {1}", Subject, Message), EntryType)
+        ' Written through the instance, so the entry goes to the log in Name.
+        EventLog.Source = Source
+        EventLog.WriteEntry(String.Format("{0}: {1}", Subject, Message), EntryType)
     End Sub
 
 #Region "UI"

@@ -115,6 +115,10 @@ Public Class ActionTests
         Assert.Equal("Disk: " & Marker, Entry.Message)
         Assert.Equal("AlerterTests", Entry.Source)
         Assert.Equal(EventLogEntryType.Warning, Entry.EntryType)
+
+        Dim Other As New EventLogAction With {.Name = "Alerter Tests", .Source = "AlerterTests " & Marker}
+        Other.Execute("Disk", Marker)
+        Assert.Equal("Disk: " & Marker, New EventLog("Alerter Tests").Entries.Cast(Of EventLogEntry).Last.Message)
     End Sub
 
     <Fact>
