@@ -622,7 +622,8 @@ Public Class MonitorHistory
         Dim Serialiser As New XmlSerializer(Monitor.ValueType)
 
         ' Create memory stream
-        Dim Bytes As Byte() = Encoding.Default.GetBytes(ValueSerialisation)
+        ' UTF-8, the encoding that the serialised XML declares.
+        Dim Bytes As Byte() = Encoding.UTF8.GetBytes(ValueSerialisation)
         Dim Stream As New MemoryStream(Bytes)
 
         ' Deserialise
