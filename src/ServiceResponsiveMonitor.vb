@@ -116,6 +116,15 @@ Imports System.ComponentModel
         If ActiveConnection Is Nothing Then
             ActiveConnection = New ConnectionState(ConnectionTimer, Connection)
             Connection.BeginConnect(TargetMachine.Address, Port, AddressOf ConnectionStepComplete, ActiveConnection)
+        Else
+            Connection.Close()
+            ' An asynchronous read ignores ReceiveTimeout, so an attempt still waiting for the
+            ' expected response after ConnectionTimeout is ended here.
+            Dim Waiting As ConnectionState = ActiveConnection
+            If Waiting IsNot Nothing AndAlso Waiting.CurrentStep = ConnectionState.ConnectionStep.Receive AndAlso Waiting.Stopwatch.Elapsed > ConnectionTimeout Then
+                CancelActiveConnection()
+                Throw New Exception(ConstructExpectedResponseTimeoutMessage(Waiting))
+            End If
         End If
 
         Return Nothing
@@ -184,11 +193,13 @@ Imports System.ComponentModel
                         ReportedException = New Exception(ConstructExpectedResponseTimeoutMessage(State))
                     End If
                 End If
-                ' Cleared so the next poll can start a fresh attempt.
+                ' Closed and cleared so the next poll can start a fresh attempt.
+                If State IsNot Nothing Then State.Connection.Close()
                 Me.ActiveConnection = Nothing
                 Me.RaiseValueChanged(ReportedException)
             End If
         Catch ex As Exception
+            If State IsNot Nothing Then State.Connection.Close()
             Me.ActiveConnection = Nothing
             Me.RaiseValueChanged(ex)
         End Try
@@ -265,10 +276,11 @@ Imports System.ComponentModel
 
     ''' <summary>
     ''' Clearing ActiveConnection before publishing lets a poll prompted by the new value start a
-    ''' new attempt.
+    ''' new attempt. The connection is closed once it is measured.
     ''' </summary>
     Private Sub CompleteConnectionProcess(ByVal State As ConnectionState)
         State.Stopwatch.Stop()
+        State.Connection.Close()
         ActiveConnection = Nothing
         Me.Value = State.Stopwatch.Elapsed
     End Sub

@@ -117,10 +117,10 @@ Public Class MonitorTests
     End Sub
 
     ''' <summary>
-    ''' A server on loopback that answers every connection's first read with the reply, once or
-    ''' five times a second for four seconds.
+    ''' A server on loopback that answers every connection's first read with the reply, five times
+    ''' a second for four seconds.
     ''' </summary>
-    Private Shared Function StartServer(Reply As String, Repeat As Boolean) As TcpListener
+    Private Shared Function StartServer(Reply As String) As TcpListener
         Dim Listener As New TcpListener(IPAddress.Loopback, 0)
         Listener.Start()
         Dim Server As New System.Threading.Thread(
@@ -131,7 +131,7 @@ Public Class MonitorTests
                             Dim Buffer(255) As Byte
                             Stream.Read(Buffer, 0, Buffer.Length)
                             Dim Bytes As Byte() = Encoding.ASCII.GetBytes(Reply)
-                            For Count As Integer = 1 To If(Repeat, 20, 1)
+                            For Count As Integer = 1 To 20
                                 Stream.Write(Bytes, 0, Bytes.Length)
                                 System.Threading.Thread.Sleep(200)
                             Next
@@ -145,6 +145,27 @@ Public Class MonitorTests
         Return Listener
     End Function
 
+    ''' <summary>
+    ''' A server on loopback that takes one connection, reads the script and answers with the reply,
+    ''' then tells whether the client closed the connection within five seconds.
+    ''' </summary>
+    Private Shared Function ServeOnce(Listener As TcpListener, Reply As String) As System.Threading.Tasks.Task(Of Boolean)
+        Return System.Threading.Tasks.Task.Run(
+            Function()
+                Using Client As TcpClient = Listener.AcceptTcpClient(), Stream As NetworkStream = Client.GetStream()
+                    Dim Buffer(255) As Byte
+                    Stream.Read(Buffer, 0, Buffer.Length)
+                    Stream.Write(Encoding.ASCII.GetBytes(Reply), 0, Reply.Length)
+                    Stream.ReadTimeout = 5000
+                    Try
+                        Return Stream.Read(Buffer, 0, Buffer.Length) = 0
+                    Catch Ex As IO.IOException
+                        Return False
+                    End Try
+                End Using
+            End Function)
+    End Function
+
     Private Shared Function ResponsivenessMonitor(Port As Integer) As ServiceResponsiveMonitor
         Dim Monitor As New ServiceResponsiveMonitor With {.Port = Port, .Script = "PING" & vbCrLf, .UseExpectedResponse = True, .ConnectionTimeout = TimeSpan.FromSeconds(1)}
         Monitor.ExpectedResponse.Pattern = "PONG"
@@ -153,11 +174,14 @@ Public Class MonitorTests
 
     <Fact>
     Public Sub ServiceResponsivenessIsTheTimeToTheExpectedReply()
-        Dim Listener As TcpListener = StartServer("PONG" & vbCrLf, False)
+        Dim Listener As New TcpListener(IPAddress.Loopback, 0)
+        Listener.Start()
+        Dim Closed = ServeOnce(Listener, "PONG" & vbCrLf)
         Dim Monitor As ServiceResponsiveMonitor = ResponsivenessMonitor(CType(Listener.LocalEndpoint, IPEndPoint).Port)
         Assert.True(WaitUntil(Function() Monitor.Value IsNot Nothing))
         Assert.IsType(Of TimeSpan)(Monitor.Value)
         Assert.Matches("^\d+(\.\d+)? (ms|s)$", Monitor.ValuePresentation)
+        Assert.True(Closed.Result)
         Monitor.Parent.Enabled = False
         Listener.Stop()
     End Sub
@@ -172,7 +196,7 @@ Public Class MonitorTests
         Assert.True(WaitUntil(Function() Refused.ValuePresentation <> ""))
         Assert.Contains("refused", Refused.ValuePresentation)
 
-        Dim Listener As TcpListener = StartServer("BUSY" & vbCrLf, True)
+        Dim Listener As TcpListener = StartServer("BUSY" & vbCrLf)
         Dim Busy As ServiceResponsiveMonitor = ResponsivenessMonitor(CType(Listener.LocalEndpoint, IPEndPoint).Port)
         Assert.True(WaitUntil(Function() Busy.ValuePresentation <> ""))
         Assert.StartsWith("Timed out waiting for expected response; received:" & Environment.NewLine & "BUSY", Busy.ValuePresentation)
