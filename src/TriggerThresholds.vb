@@ -35,11 +35,11 @@ Public MustInherit Class TriggerThresholds
             _Monitor = value
 
             If _Monitor IsNot Nothing Then
-                ' Handlers are attached only after Poll returns, so a ValueChanged raised
-                ' while Poll runs does not reach this instance.
-                _Monitor.Poll()
+                ' Handlers are attached before Poll, so the value that the poll raises is
+                ' checked too.
                 AddHandler _Monitor.ValueChanged, AddressOf HandleValueChange
                 AddHandler _Monitor.PropertyChanged, AddressOf HandlePropertyChange
+                _Monitor.Poll()
             End If
         End Set
         Get
@@ -143,8 +143,10 @@ Public MustInherit Class TriggerThresholds
         ' Disabling the monitor cancels any pending delay and forces the satisfied state.
         ' ThresholdsSatisfied is raised only if the thresholds were violated.
         If Args.PropertyName = "Enabled" And Not Monitor.Enabled Then
-            StopDelayPeriod()
-            Satisfied = True
+            SyncLock DelayLock
+                StopDelayPeriod()
+                Satisfied = True
+            End SyncLock
         End If
     End Sub
 
@@ -158,10 +160,11 @@ Public MustInherit Class TriggerThresholds
         ' Store the value before checking it. Any event raised later reports these fields.
         CurrentValue = Value
         CurrentValuePresentation = ValuePresentation
-        LastMessage = String.Empty
+        Dim Message As String = String.Empty
 
-        ' LastMessage is passed ByRef, so the override writes straight into the field.
-        Dim ValueSatisfiesThresholds As Boolean = CheckValue(Value, ValuePresentation, LastMessage)
+        ' A satisfying value that leaves the message empty keeps the previous LastMessage.
+        Dim ValueSatisfiesThresholds As Boolean = CheckValue(Value, ValuePresentation, Message)
+        If Not ValueSatisfiesThresholds Or Not String.IsNullOrEmpty(Message) Then LastMessage = Message
 
         ' A violation only starts the grace period. A satisfying value cancels it and, if one
         ' was started, restores the satisfied state.
@@ -232,8 +235,9 @@ Public MustInherit Class TriggerThresholds
     ''' implementation of any subtypes of TriggerThresholds.
     ''' </summary>
     Protected Sub CloneFrom(Source As TriggerThresholds)
-        ' Only Delay is copied here. Monitor and AlertLevel are not set by this method.
+        ' Delay and AlertLevel are copied here. Monitor is not set by this method.
         Delay = Source.Delay
+        AlertLevel = Source.AlertLevel
     End Sub
 
     ''' <summary>
@@ -243,27 +247,44 @@ Public MustInherit Class TriggerThresholds
     ''' </summary>
     Private DelayTimer As Timer
 
+    ''' <summary>
+    ''' Held while the delay is started, stopped or expires, so the timer's thread and the
+    ''' monitor's thread change the satisfied state one at a time.
+    ''' </summary>
+    Private DelayLock As New Object
+
     Private Sub StartDelayPeriod()
-        ' The timer is kept after it fires, so later violations do not restart the grace
-        ' period. ThresholdsViolated is raised once per episode.
-        If DelayTimer Is Nothing Then
-            ' A period of -1 ms means the timer fires once, after Delay. A negative Delay
-            ' other than -1 ms makes the Timer constructor throw.
-            DelayTimer = New Timer(Sub() Satisfied = False, Nothing, Delay, TimeSpan.FromMilliseconds(-1))
-        End If
+        SyncLock DelayLock
+            ' The timer is kept after it fires, so later violations do not restart the grace
+            ' period. ThresholdsViolated is raised once per episode.
+            If DelayTimer Is Nothing Then
+                ' A period of -1 ms means the timer fires once, after Delay. A negative Delay
+                ' other than -1 ms makes the Timer constructor throw. A callback whose timer
+                ' was stopped meanwhile changes nothing.
+                Dim NewTimer As Timer = Nothing
+                NewTimer = New Timer(Sub()
+                                         SyncLock DelayLock
+                                             If DelayTimer Is NewTimer Then Satisfied = False
+                                         End SyncLock
+                                     End Sub, Nothing, Delay, TimeSpan.FromMilliseconds(-1))
+                DelayTimer = NewTimer
+            End If
+        End SyncLock
     End Sub
 
     Private Sub StopDelayPeriod()
-        If DelayTimer IsNot Nothing Then
-            ' An infinite due time and period stop any further scheduled callbacks before the
-            ' timer is released.
-            DelayTimer.Change(TimeSpan.FromMilliseconds(-1), TimeSpan.FromMilliseconds(-1))
-            DelayTimer = Nothing
+        SyncLock DelayLock
+            If DelayTimer IsNot Nothing Then
+                ' An infinite due time and period stop any further scheduled callbacks before the
+                ' timer is released.
+                DelayTimer.Change(TimeSpan.FromMilliseconds(-1), TimeSpan.FromMilliseconds(-1))
+                DelayTimer = Nothing
 
-            ' This is reached only when a delay was started. A satisfying value with nothing
-            ' pending raises no event.
-            Satisfied = True
-        End If
+                ' This is reached only when a delay was started. A satisfying value with nothing
+                ' pending raises no event.
+                Satisfied = True
+            End If
+        End SyncLock
     End Sub
 
     <OnDeserializing()>
@@ -271,6 +292,7 @@ Public MustInherit Class TriggerThresholds
         ' DataContract deserialization runs no constructors or field initialisers. _Satisfied
         ' is not a DataMember, so it would otherwise be False.
         _Satisfied = True
+        DelayLock = New Object
     End Sub
 
 End Class

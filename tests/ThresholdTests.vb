@@ -62,8 +62,9 @@ Public Class ThresholdTests
 
     <Fact>
     Public Sub ViolationRaisesAnAlertAtTheThresholdsLevelAndSatisfactionLowersIt()
-        Dim Monitor As TestMonitor = OnNewMachine(New TestMonitor With {.AlertInformation = "Disk check"})
-        Monitor.GetCurrentThresholds.Single.AlertLevel = AlertState.Critical
+        Dim Monitor As New TestMonitor With {.AlertInformation = "Disk check"}
+        Monitor.DefaultTrigger.AlertLevel = AlertState.Critical
+        OnNewMachine(Monitor)
         Dim Alerts As New Concurrent.ConcurrentQueue(Of AlertEventArgs)
         Dim Lowered As Integer = 0
         AddHandler Monitor.AlertRaised, Sub(Source, Alert) Alerts.Enqueue(Alert)
