@@ -73,9 +73,10 @@ Public Class FilterSettings : Inherits ObservableObject
 
     ''' <summary>
     ''' Every setter calls this, so Regex always matches the current settings. A malformed pattern
-    ''' makes the Regex constructor throw out of the setter.
+    ''' makes the Regex constructor throw out of the setter, and again on each read of Regex.
     ''' </summary>
     Private Sub UpdateRegex()
+        _Regex = Nothing
         Dim myPattern As String = Pattern
         ' A literal pattern is escaped so that "a.b" matches only that text.
         If Not UseRegularExpressions Then myPattern = Regex.Escape(Pattern)

@@ -113,6 +113,9 @@ Public Class MonitorTests
         Assert.True(WaitUntil(Function() Equals(Monitor.Value, "Disk 1 of " & Marker)))
         Monitor.EntryTimeout = TimeSpan.FromSeconds(1)
         Assert.True(WaitUntil(Function() Equals(Monitor.Value, "")))
+
+        Assert.ThrowsAny(Of ArgumentException)(Sub() Monitor.MessageFilter.Pattern = "disk (")
+        Assert.ThrowsAny(Of ArgumentException)(Function() Monitor.MessageFilter.Regex)
         Monitor.Parent.Enabled = False
     End Sub
 
