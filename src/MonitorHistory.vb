@@ -478,53 +478,54 @@ Public Class MonitorHistory
                     Using Command As New SqlCeCommand("SELECT * FROM MonitorHistory WHERE MonitorId=@MonitorId ORDER BY Time", Connection)
                         Command.Parameters.AddWithValue("@MonitorId", Monitor.Id)
                         ' Execute
-                        Dim Reader As SqlCeDataReader = Command.ExecuteReader()
-                        Do While Reader.Read()
-                            Dim HistoryEvent As MonitorHistoryEvent = Nothing
+                        Using Reader As SqlCeDataReader = Command.ExecuteReader()
+                            Do While Reader.Read()
+                                Dim HistoryEvent As MonitorHistoryEvent = Nothing
 
-                            ' Read back fields
-                            Dim Time As DateTime = Reader.GetDateTime(Reader.GetOrdinal("Time"))
-                            Dim MonitorId As String = Reader.GetString(Reader.GetOrdinal("MonitorId"))
-                            ' Event type and alert level are stored as enum integers, so the enum
-                            ' order must stay fixed.
-                            Dim EventType As MonitorHistoryEvent.EventType = CType(Reader.GetInt32(Reader.GetOrdinal("EventType")), MonitorHistoryEvent.EventType)
-                            Dim Value As Object = Nothing
-                            If Not IsDBNull(Reader("Value")) Then
-                                ' Values are read back as Monitor.ValueType. A row that fails to
-                                ' deserialise ends the load, and the events read before it are
-                                ' kept.
-                                Value = DeserialiseValue(Reader.GetString(Reader.GetOrdinal("Value")))
-                            End If
-                            Dim Message As String = Nothing
-                            If Not IsDBNull(Reader("Message")) Then
-                                Message = Reader.GetString(Reader.GetOrdinal("Message"))
-                            End If
-                            Dim AlertLevel As AlertState = AlertState.Acceptable
-                            If Not IsDBNull(Reader("AlertLevel")) Then
-                                AlertLevel = CType(Reader.GetInt32(Reader.GetOrdinal("AlertLevel")), AlertState)
-                            End If
+                                ' Read back fields
+                                Dim Time As DateTime = Reader.GetDateTime(Reader.GetOrdinal("Time"))
+                                Dim MonitorId As String = Reader.GetString(Reader.GetOrdinal("MonitorId"))
+                                ' Event type and alert level are stored as enum integers, so the enum
+                                ' order must stay fixed.
+                                Dim EventType As MonitorHistoryEvent.EventType = CType(Reader.GetInt32(Reader.GetOrdinal("EventType")), MonitorHistoryEvent.EventType)
+                                Dim Value As Object = Nothing
+                                If Not IsDBNull(Reader("Value")) Then
+                                    ' Values are read back as Monitor.ValueType. A row that fails to
+                                    ' deserialise ends the load, and the events read before it are
+                                    ' kept.
+                                    Value = DeserialiseValue(Reader.GetString(Reader.GetOrdinal("Value")))
+                                End If
+                                Dim Message As String = Nothing
+                                If Not IsDBNull(Reader("Message")) Then
+                                    Message = Reader.GetString(Reader.GetOrdinal("Message"))
+                                End If
+                                Dim AlertLevel As AlertState = AlertState.Acceptable
+                                If Not IsDBNull(Reader("AlertLevel")) Then
+                                    AlertLevel = CType(Reader.GetInt32(Reader.GetOrdinal("AlertLevel")), AlertState)
+                                End If
 
-                            ' Insert repeated events up to this point
-                            InsertRepeatedValueEvents(Time, False)
+                                ' Insert repeated events up to this point
+                                InsertRepeatedValueEvents(Time, False)
 
-                            ' Build history event
-                            Select Case EventType
-                                Case MonitorHistoryEvent.EventType.ValueChange
-                                    HistoryEvent = New MonitorHistoryEvent(Monitor, Time, EventType, Value)
-                                    LastValueEvent = HistoryEvent
-                                Case MonitorHistoryEvent.EventType.ValueError
-                                    HistoryEvent = New MonitorHistoryEvent(Monitor, Time, EventType, Message)
-                                Case MonitorHistoryEvent.EventType.AlertRaised
-                                    HistoryEvent = New MonitorHistoryEvent(Monitor, Time, EventType, Value, AlertLevel, Message)
-                                Case MonitorHistoryEvent.EventType.AlertLowered
-                                    ' CObj selects the value constructor, as when the event was
-                                    ' recorded.
-                                    HistoryEvent = New MonitorHistoryEvent(Monitor, Time, EventType, CObj(Nothing), AlertState.Acceptable)
-                            End Select
+                                ' Build history event
+                                Select Case EventType
+                                    Case MonitorHistoryEvent.EventType.ValueChange
+                                        HistoryEvent = New MonitorHistoryEvent(Monitor, Time, EventType, Value)
+                                        LastValueEvent = HistoryEvent
+                                    Case MonitorHistoryEvent.EventType.ValueError
+                                        HistoryEvent = New MonitorHistoryEvent(Monitor, Time, EventType, Message)
+                                    Case MonitorHistoryEvent.EventType.AlertRaised
+                                        HistoryEvent = New MonitorHistoryEvent(Monitor, Time, EventType, Value, AlertLevel, Message)
+                                    Case MonitorHistoryEvent.EventType.AlertLowered
+                                        ' CObj selects the value constructor, as when the event was
+                                        ' recorded.
+                                        HistoryEvent = New MonitorHistoryEvent(Monitor, Time, EventType, CObj(Nothing), AlertState.Acceptable)
+                                End Select
 
-                            ' Store event
-                            History.Add(HistoryEvent)
-                        Loop
+                                ' Store event
+                                History.Add(HistoryEvent)
+                            Loop
+                        End Using
                     End Using
                 End Using
 
@@ -555,35 +556,38 @@ Public Class MonitorHistory
     ''' </summary>
     ''' <param name="TargetTime">Target time</param>
     Private Sub InsertRepeatedValueEvents(TargetTime As DateTime, Optional RaiseRecordedEvent As Boolean = True, Optional Value As Object = Nothing)
-        ' Nothing is repeated until a value change has been recorded or loaded.
-        If LastValueEvent Is Nothing Then
-            Return
-        End If
-
-        Dim TimeSinceLastEvent As TimeSpan = TargetTime - LastValueEvent.Time
-        ' The loop steps from the last value event by the granularity. Last value at 10:00,
-        ' granularity 1 hour, target 13:30: it inserts 11:00, 12:00 and 13:00, then stops because
-        ' 30 minutes is not greater.
-        Do While TimeSinceLastEvent > HistoryGranularity
-            ' Insert last event
-            If Value Is Nothing Then
-                ' Once Value is set, every inserted event carries that same value. The timer
-                ' passes the monitor's current value, so later ones do not reuse the old one.
-                Value = LastValueEvent.Value
-            End If
-            LastValueEvent = New MonitorHistoryEvent(Monitor, LastValueEvent.Time + HistoryGranularity, MonitorHistoryEvent.EventType.ValueChange, Value)
-            Using LockToken As New ReaderWriterLockAcquirer(Lock, AcquisitionMode.WriteLocked)
-                ' Repeated events go to memory only and are never written to the database, so a
-                ' reload rebuilds them from stored rows.
-                History.Add(LastValueEvent)
-            End Using
-            If RaiseRecordedEvent Then
-                RaiseHistoryEventRecorded(LastValueEvent)
+        ' LastValueEvent is read and written under the write lock, as when a change is stored.
+        Using New ReaderWriterLockAcquirer(Lock, AcquisitionMode.WriteLocked)
+            ' Nothing is repeated until a value change has been recorded or loaded.
+            If LastValueEvent Is Nothing Then
+                Return
             End If
 
-            ' Move on
-            TimeSinceLastEvent = TargetTime - LastValueEvent.Time
-        Loop
+            Dim TimeSinceLastEvent As TimeSpan = TargetTime - LastValueEvent.Time
+            ' The loop steps from the last value event by the granularity. Last value at 10:00,
+            ' granularity 1 hour, target 13:30: it inserts 11:00, 12:00 and 13:00, then stops because
+            ' 30 minutes is not greater.
+            Do While TimeSinceLastEvent > HistoryGranularity
+                ' Insert last event
+                If Value Is Nothing Then
+                    ' Once Value is set, every inserted event carries that same value. The timer
+                    ' passes the monitor's current value, so later ones do not reuse the old one.
+                    Value = LastValueEvent.Value
+                End If
+                LastValueEvent = New MonitorHistoryEvent(Monitor, LastValueEvent.Time + HistoryGranularity, MonitorHistoryEvent.EventType.ValueChange, Value)
+                Using LockToken As New ReaderWriterLockAcquirer(Lock, AcquisitionMode.WriteLocked)
+                    ' Repeated events go to memory only and are never written to the database, so a
+                    ' reload rebuilds them from stored rows.
+                    History.Add(LastValueEvent)
+                End Using
+                If RaiseRecordedEvent Then
+                    RaiseHistoryEventRecorded(LastValueEvent)
+                End If
+
+                ' Move on
+                TimeSinceLastEvent = TargetTime - LastValueEvent.Time
+            Loop
+        End Using
     End Sub
 #End Region
 

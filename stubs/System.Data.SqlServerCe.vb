@@ -76,6 +76,7 @@ Namespace System.Data.SqlServerCe
     End Class
 
     Public Class SqlCeDataReader
+        Implements IDisposable
         Private ReadOnly Reader As SqliteDataReader
 
         Friend Sub New(Reader As SqliteDataReader)
@@ -107,6 +108,10 @@ Namespace System.Data.SqlServerCe
                 Return Reader(Name)
             End Get
         End Property
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Reader.Dispose()
+        End Sub
     End Class
 
 End Namespace
