@@ -130,15 +130,16 @@ Public Class AlertingAgent
             ' wins.
             If Not ConfigurationDirectoryLoaded Then
 
-                Dim RegistryKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\PriraTo\" & "Alerter")
-                If RegistryKey IsNot Nothing Then
-                    Dim ConfigurationDirectoryValue As String = CStr(RegistryKey.GetValue("Configuration Directory"))
-                    ' A missing key or an empty value keeps the previous directory, which
-                    ' starts as the process current directory.
-                    If Not String.IsNullOrEmpty(ConfigurationDirectoryValue) Then
-                        _ConfigurationDirectory = New DirectoryInfo(ConfigurationDirectoryValue)
+                Using RegistryKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\PriraTo\" & "Alerter")
+                    If RegistryKey IsNot Nothing Then
+                        Dim ConfigurationDirectoryValue As String = CStr(RegistryKey.GetValue("Configuration Directory"))
+                        ' A missing key or an empty value keeps the previous directory, which
+                        ' starts as the process current directory.
+                        If Not String.IsNullOrEmpty(ConfigurationDirectoryValue) Then
+                            _ConfigurationDirectory = New DirectoryInfo(ConfigurationDirectoryValue)
+                        End If
                     End If
-                End If
+                End Using
 
             End If
 

@@ -44,29 +44,30 @@ Public Class RestartService
     Protected Overrides Sub ExecuteHook(Subject As String, Message As String)
         ' ServiceCode takes precedence when both are set. If neither is set, nothing is restarted
         ' and nothing is written back.
-        Dim Controller As New ServiceController
-        Dim AnyValues As Boolean = False
+        Using Controller As New ServiceController
+            Dim AnyValues As Boolean = False
 
-        If Not String.IsNullOrEmpty(ServiceCode) Then
-            Controller.ServiceName = ServiceCode
-            AnyValues = True
-        ElseIf Not String.IsNullOrEmpty(ServiceName) Then
-            Controller.DisplayName = ServiceName
-            AnyValues = True
-        End If
+            If Not String.IsNullOrEmpty(ServiceCode) Then
+                Controller.ServiceName = ServiceCode
+                AnyValues = True
+            ElseIf Not String.IsNullOrEmpty(ServiceName) Then
+                Controller.DisplayName = ServiceName
+                AnyValues = True
+            End If
 
-        If AnyValues Then
-            ' Both properties are overwritten from the controller after Refresh, so the stored
-            ' configuration ends up holding the resolved code and display name. Each assignment
-            ' raises its own change notification.
-            Controller.Refresh()
-            Me.ServiceCode = Controller.ServiceName
-            Me.ServiceName = Controller.DisplayName
+            If AnyValues Then
+                ' Both properties are overwritten from the controller after Refresh, so the stored
+                ' configuration ends up holding the resolved code and display name. Each assignment
+                ' raises its own change notification.
+                Controller.Refresh()
+                Me.ServiceCode = Controller.ServiceName
+                Me.ServiceName = Controller.DisplayName
 
-            ' Exceptions from here reach the caller. Execute catches and logs them;
-            ' GenerateSelfTestTrigger does not.
-            Controller.Restart()
-        End If
+                ' Exceptions from here reach the caller. Execute catches and logs them;
+                ' GenerateSelfTestTrigger does not.
+                Controller.Restart()
+            End If
+        End Using
 
     End Sub
 

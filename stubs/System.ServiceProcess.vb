@@ -14,6 +14,7 @@ Namespace System.ServiceProcess
     End Enum
 
     Public Class ServiceController
+        Implements IDisposable
         Private Const ScriptDirectory As String = "/etc/init.d"
         Private _ServiceName As String = String.Empty
         Private _DisplayName As String = String.Empty
@@ -68,6 +69,12 @@ Namespace System.ServiceProcess
 
         Public Sub [Stop]()
             If RunService("stop") <> 0 Then Throw New InvalidOperationException(String.Format("Cannot stop service {0} on computer '{1}'.", ServiceName, MachineName))
+        End Sub
+
+        ''' <summary>
+        ''' Holds no handle: each call runs the service command anew.
+        ''' </summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
 
         Public Sub WaitForStatus(DesiredStatus As ServiceControllerStatus)
