@@ -273,9 +273,20 @@ Public Class ServiceActiveMonitor
                 ' A failed lookup clears the placeholders and reports the exception in place of a
                 ' value.
                 If Ex IsNot Nothing Then
-                    'Get rid of any updating strings
-                    If _ServiceCode = UpdatingText Then _ServiceCode = String.Empty
-                    If _ServiceName = UpdatingText Then _ServiceName = String.Empty
+                    'Get rid of any updating strings, under the lock that the setters take
+                    Lock.AcquireWriterLock(-1)
+                    Try
+                        If _ServiceCode = UpdatingText Then
+                            _ServiceCode = String.Empty
+                            PropertiesChanged.Add("ServiceCode")
+                        End If
+                        If _ServiceName = UpdatingText Then
+                            _ServiceName = String.Empty
+                            PropertiesChanged.Add("ServiceName")
+                        End If
+                    Finally
+                        Lock.ReleaseWriterLock()
+                    End Try
                     RaiseValueChanged(Ex)
                 Else
                     SetPolledValue(Running)
