@@ -84,7 +84,7 @@ Public Class MonitorHistory
             ' has been recorded yet.
             Dim EarliestTime As DateTime = DateTime.UtcNow
             If Monitor.SupportsNumericalValues Then
-                Using ReaderLock As New ReaderWriterLockAcquirer(Lock, AcquisitionMode.ReaderLocked)
+                Using ReaderLock As New ReaderWriterLockAcquirer(Lock, AcquisitionMode.Reading)
                     ' The first match is the earliest only because History is kept in time order:
                     ' appended as events occur and loaded ORDER BY Time.
                     Dim EarliestHistoryEvent = History.FirstOrDefault(Function(e) e.Type = MonitorHistoryEvent.EventType.ValueChange)
@@ -102,7 +102,7 @@ Public Class MonitorHistory
     ''' </summary>
     Private Function GetNumericValueHistory() As IEnumerable(Of MonitorHistoryEvent)
         If Monitor.SupportsNumericalValues Then
-            Using ReaderLock As New ReaderWriterLockAcquirer(Lock, AcquisitionMode.ReaderLocked)
+            Using ReaderLock As New ReaderWriterLockAcquirer(Lock, AcquisitionMode.Reading)
                 Return History.Where(Function(e) e.Type = MonitorHistoryEvent.EventType.ValueChange)
             End Using
         Else
@@ -118,7 +118,7 @@ Public Class MonitorHistory
         ' a non-numeric monitor or when no value change is held.
         Dim Retval As Boolean = False
         If Monitor.SupportsNumericalValues Then
-            Using LockToken As New ReaderWriterLockAcquirer(Lock, AcquisitionMode.ReaderLocked)
+            Using LockToken As New ReaderWriterLockAcquirer(Lock, AcquisitionMode.Reading)
                 ' The sequence is evaluated lazily, so it is read while this outer reader lock is
                 ' still held.
                 Dim NumericValues = GetNumericValueHistory()
@@ -146,7 +146,7 @@ Public Class MonitorHistory
     ''' </summary>
     Public Function GetCurrentHistory() As List(Of MonitorHistoryEvent)
         Dim Retval As List(Of MonitorHistoryEvent) = Nothing
-        Using LockToken As New ReaderWriterLockAcquirer(Lock, AcquisitionMode.ReaderLocked)
+        Using LockToken As New ReaderWriterLockAcquirer(Lock, AcquisitionMode.Reading)
             ' A copy, so callers can enumerate without the lock. The event objects themselves are
             ' still shared with History.
             Retval = New List(Of MonitorHistoryEvent)(History)
@@ -259,7 +259,7 @@ Public Class MonitorHistory
 
         ' StoreEvent runs inside this write lock, so HistoryEventRecorded handlers and the
         ' database insert run while it is held.
-        Using LockToken As New ReaderWriterLockAcquirer(Lock, AcquisitionMode.WriteLocked)
+        Using LockToken As New ReaderWriterLockAcquirer(Lock, AcquisitionMode.Writing)
             ' See if we need to store an event
             Dim LastHistoryEvent = History.LastOrDefault(Function(x) x.Type = MonitorHistoryEvent.EventType.ValueChange)
             If LastHistoryEvent IsNot Nothing Then
@@ -315,7 +315,7 @@ Public Class MonitorHistory
     ''' </summary>
     ''' <param name="HistoryEvent">Event to store</param>
     Private Sub StoreEvent(HistoryEvent As MonitorHistoryEvent)
-        Using LockToken As New ReaderWriterLockAcquirer(Lock, AcquisitionMode.WriteLocked)
+        Using LockToken As New ReaderWriterLockAcquirer(Lock, AcquisitionMode.Writing)
             ' History and subscribers are updated even when GenerateActivity is off. Only the
             ' database write depends on it.
             History.Add(HistoryEvent)
@@ -390,7 +390,7 @@ Public Class MonitorHistory
             LastPurgeTime = DateTime.UtcNow
             Dim EarliestRetainedTime As DateTime = DateTime.UtcNow - HistoryRetentionPeriod
             Dim FirstRetainedEventCondition = Function(e As MonitorHistoryEvent) e.Time < EarliestRetainedTime
-            Using LockToken As New ReaderWriterLockAcquirer(Lock, AcquisitionMode.WriteLocked)
+            Using LockToken As New ReaderWriterLockAcquirer(Lock, AcquisitionMode.Writing)
                 ' If the first event is not too old, just exit
                 If History.FirstOrDefault(FirstRetainedEventCondition) IsNot Nothing Then
                     ' We are definitely purging at least one item
@@ -443,7 +443,7 @@ Public Class MonitorHistory
     ''' Clears the history
     ''' </summary>
     Public Sub Clear()
-        Using LockToken As New ReaderWriterLockAcquirer(Lock, AcquisitionMode.WriteLocked)
+        Using LockToken As New ReaderWriterLockAcquirer(Lock, AcquisitionMode.Writing)
             History.Clear()
         End Using
         ' In-memory history is cleared regardless. The database is cleared only when
@@ -470,7 +470,7 @@ Public Class MonitorHistory
         PurgeOldStoredHistory(EarliestRetainedTime)
         ' The write lock is held for the whole load. InsertRepeatedValueEvents takes it again
         ' inside.
-        Using LockToken As New ReaderWriterLockAcquirer(Lock, AcquisitionMode.WriteLocked)
+        Using LockToken As New ReaderWriterLockAcquirer(Lock, AcquisitionMode.Writing)
             History.Clear()
             Try
                 Using Connection As New SqlCeConnection(DatabaseConnectionString)
@@ -557,7 +557,7 @@ Public Class MonitorHistory
     ''' <param name="TargetTime">Target time</param>
     Private Sub InsertRepeatedValueEvents(TargetTime As DateTime, Optional RaiseRecordedEvent As Boolean = True, Optional Value As Object = Nothing)
         ' LastValueEvent is read and written under the write lock, as when a change is stored.
-        Using New ReaderWriterLockAcquirer(Lock, AcquisitionMode.WriteLocked)
+        Using New ReaderWriterLockAcquirer(Lock, AcquisitionMode.Writing)
             ' Nothing is repeated until a value change has been recorded or loaded.
             If LastValueEvent Is Nothing Then
                 Return
@@ -575,7 +575,7 @@ Public Class MonitorHistory
                     Value = LastValueEvent.Value
                 End If
                 LastValueEvent = New MonitorHistoryEvent(Monitor, LastValueEvent.Time + HistoryGranularity, MonitorHistoryEvent.EventType.ValueChange, Value)
-                Using LockToken As New ReaderWriterLockAcquirer(Lock, AcquisitionMode.WriteLocked)
+                Using LockToken As New ReaderWriterLockAcquirer(Lock, AcquisitionMode.Writing)
                     ' Repeated events go to memory only and are never written to the database, so a
                     ' reload rebuilds them from stored rows.
                     History.Add(LastValueEvent)

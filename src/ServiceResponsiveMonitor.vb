@@ -447,13 +447,13 @@ Imports System.ComponentModel
     <DataMember(), Browsable(False)> Public Property UseExpectedResponse() As Boolean
         Get
             Dim UseExpectedResponseSnapshot As Boolean = False
-            Using Locker As New ReaderWriterLockAcquirer(Me.Lock, AcquisitionMode.ReaderLock, -1)
+            Using Locker As New ReaderWriterLockAcquirer(Me.Lock, AcquisitionMode.Reading, -1)
                 UseExpectedResponseSnapshot = _UseExpectedResponse
             End Using
             Return UseExpectedResponseSnapshot
         End Get
         Set(ByVal value As Boolean)
-            Using Locker As New ReaderWriterLockAcquirer(Me.Lock, AcquisitionMode.WriterLock, -1)
+            Using Locker As New ReaderWriterLockAcquirer(Me.Lock, AcquisitionMode.Writing, -1)
                 _UseExpectedResponse = value
             End Using
             Me.RaisePropertyChanged("UseExpectedResponse")

@@ -1,15 +1,11 @@
 Namespace Global.PriraTo.Threading
 
     ''' <summary>
-    ''' The lock a ReaderWriterLockAcquirer takes. Callers name each mode in several ways.
+    ''' The lock a ReaderWriterLockAcquirer takes.
     ''' </summary>
     Public Enum AcquisitionMode
         Reading
-        ReaderLocked = Reading
-        ReaderLock = Reading
         Writing
-        WriteLocked = Writing
-        WriterLock = Writing
     End Enum
 
     ''' <summary>
