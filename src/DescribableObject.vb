@@ -75,7 +75,7 @@ Imports PriraTo.Controls.MvvmFoundation
             Dim myDescription As String = String.Empty
             ' Only the stored field is read under the lock. The generated text is built outside
             ' it.
-            DescriptionLock.AcquireReaderLock(-1)
+            DescriptionLock.AcquireReaderLock(Timeout.Infinite)
             Try
                 myDescription = _Description
             Finally
@@ -111,7 +111,7 @@ Imports PriraTo.Controls.MvvmFoundation
             Return myDescription
         End Get
         Set(ByVal value As String)
-            DescriptionLock.AcquireWriterLock(-1)
+            DescriptionLock.AcquireWriterLock(Timeout.Infinite)
             Try
                 _Description = value
             Finally

@@ -81,8 +81,7 @@ Public Class FilterSettings : Inherits ObservableObject
         ' A literal pattern is escaped so that "a.b" matches only that text.
         If Not UseRegularExpressions Then myPattern = Regex.Escape(Pattern)
         Dim myOptions As RegexOptions = RegexOptions.None
-        ' Adds RegexOptions.IgnoreCase, whose value is 1.
-        If Not CaseSensitive Then myOptions += 1
+        If Not CaseSensitive Then myOptions = myOptions Or RegexOptions.IgnoreCase
         _Regex = New Regex(myPattern, myOptions)
         RaisePropertyChanged("Regex")
     End Sub

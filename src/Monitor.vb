@@ -169,7 +169,7 @@ Public MustInherit Class Monitor
     Private Sub AddDefaultThresholdsIfNone()
         ' AddThresholds takes the writer lock again inside this block. This relies on
         ' ReaderWriterLock letting the thread that holds the writer lock re-enter it.
-        Using New ReaderWriterLockAcquirer(Lock, AcquisitionMode.Writing, -1)
+        Using New ReaderWriterLockAcquirer(Lock, AcquisitionMode.Writing, System.Threading.Timeout.Infinite)
             ' Thresholds can be Nothing when the Parent setter runs during deserialization,
             ' because the field initializer did not run. OnDeserialised calls this method
             ' again once the list exists.
@@ -260,7 +260,7 @@ Public MustInherit Class Monitor
             ' LastError takes precedence over Value. A blank error message after trimming
             ' falls back to the value's presentation, and with neither present the result is
             ' an empty string.
-            Lock.AcquireReaderLock(-1)
+            Lock.AcquireReaderLock(System.Threading.Timeout.Infinite)
             Try
                 ValueError = LastError
             Finally
@@ -329,7 +329,7 @@ Public MustInherit Class Monitor
         End If
 
         ' Aquire a write lock for modifying the list of thresholds
-        Using New ReaderWriterLockAcquirer(Lock, AcquisitionMode.Writing, -1)
+        Using New ReaderWriterLockAcquirer(Lock, AcquisitionMode.Writing, System.Threading.Timeout.Infinite)
 
             ' Register the thresholds and link their parent to this monitor
             Me.Thresholds.Add(Thresholds)
@@ -355,7 +355,7 @@ Public MustInherit Class Monitor
     Public Sub RemoveThresholds(ByVal Thresholds As TriggerThresholds)
 
         ' Aquire a write lock for modifying the list of thresholds
-        Using New ReaderWriterLockAcquirer(Lock, AcquisitionMode.Writing, -1)
+        Using New ReaderWriterLockAcquirer(Lock, AcquisitionMode.Writing, System.Threading.Timeout.Infinite)
 
             ' Unregister the thresholds and sever its link to this monitor
             Me.Thresholds.Remove(Thresholds)
@@ -380,7 +380,7 @@ Public MustInherit Class Monitor
     Public Sub ClearThresholds()
 
         ' Aquire a write lock
-        Using New ReaderWriterLockAcquirer(Lock, AcquisitionMode.Writing, -1)
+        Using New ReaderWriterLockAcquirer(Lock, AcquisitionMode.Writing, System.Threading.Timeout.Infinite)
 
             ' Enumerate and unlink the triggers
             Dim CurrentThresholds As List(Of TriggerThresholds) = GetCurrentThresholds()
@@ -402,7 +402,7 @@ Public MustInherit Class Monitor
         Dim Result As List(Of TriggerThresholds)
 
         ' Aquire a read lock while copying the sets of thresholds
-        Using New ReaderWriterLockAcquirer(Lock, AcquisitionMode.Reading, -1)
+        Using New ReaderWriterLockAcquirer(Lock, AcquisitionMode.Reading, System.Threading.Timeout.Infinite)
             ' The copy is taken under the read lock, so callers can enumerate the result
             ' without holding Lock.
             Result = New List(Of TriggerThresholds)(Me.Thresholds)
@@ -476,7 +476,7 @@ Public MustInherit Class Monitor
 
                 ' Fetch a list of violated thresholds
                 Dim UnsatisfiedThresholds As List(Of TriggerThresholds)
-                Using New ReaderWriterLockAcquirer(Lock, AcquisitionMode.Reading, -1)
+                Using New ReaderWriterLockAcquirer(Lock, AcquisitionMode.Reading, System.Threading.Timeout.Infinite)
                     ' Where is lazy, so the list is built inside the lock. Enumerating after
                     ' release could race with writers changing Thresholds.
                     UnsatisfiedThresholds = New List(Of TriggerThresholds)(Thresholds.Where(Function(t) Not t.Satisfied))
@@ -554,7 +554,7 @@ Public MustInherit Class Monitor
                     Polling = True
                     ' The reader lock is held for the whole poll, so threshold changes wait
                     ' until PollValue returns. Several readers can still run at once.
-                    Lock.AcquireReaderLock(-1)
+                    Lock.AcquireReaderLock(System.Threading.Timeout.Infinite)
                     Try
 
                         ' Perform polling
@@ -876,7 +876,7 @@ Public MustInherit Class Monitor
 
             ' Check for a last error
             Dim LastPollGeneratedError As Boolean = False
-            Using New ReaderWriterLockAcquirer(Lock, AcquisitionMode.Reading, -1)
+            Using New ReaderWriterLockAcquirer(Lock, AcquisitionMode.Reading, System.Threading.Timeout.Infinite)
                 LastPollGeneratedError = LastError IsNot Nothing
             End Using
             Return LastPollGeneratedError

@@ -99,7 +99,7 @@ Public Class PerformanceCounterMonitor
     Public Property Category() As String
         Get
             Dim CounterCategory As String = String.Empty
-            Lock.AcquireReaderLock(-1)
+            Lock.AcquireReaderLock(System.Threading.Timeout.Infinite)
             Try
                 CounterCategory = Counter.CategoryName
             Finally
@@ -108,7 +108,7 @@ Public Class PerformanceCounterMonitor
             Return CounterCategory
         End Get
         Set(ByVal value As String)
-            Lock.AcquireWriterLock(-1)
+            Lock.AcquireWriterLock(System.Threading.Timeout.Infinite)
             Try
                 Counter.CategoryName = value
             Finally
@@ -124,7 +124,7 @@ Public Class PerformanceCounterMonitor
      Public Property Name() As String
         Get
             Dim CounterName As String = String.Empty
-            Lock.AcquireReaderLock(-1)
+            Lock.AcquireReaderLock(System.Threading.Timeout.Infinite)
             Try
                 CounterName = Counter.CounterName
             Finally
@@ -133,7 +133,7 @@ Public Class PerformanceCounterMonitor
             Return CounterName
         End Get
         Set(ByVal value As String)
-            Lock.AcquireWriterLock(-1)
+            Lock.AcquireWriterLock(System.Threading.Timeout.Infinite)
             Try
                 Counter.CounterName = value
             Finally
@@ -149,7 +149,7 @@ Public Class PerformanceCounterMonitor
     Public Property Instance() As String
         Get
             Dim CounterInstance As String = String.Empty
-            Lock.AcquireReaderLock(-1)
+            Lock.AcquireReaderLock(System.Threading.Timeout.Infinite)
             Try
                 CounterInstance = Counter.InstanceName
             Finally
@@ -158,7 +158,7 @@ Public Class PerformanceCounterMonitor
             Return CounterInstance
         End Get
         Set(ByVal value As String)
-            Lock.AcquireWriterLock(-1)
+            Lock.AcquireWriterLock(System.Threading.Timeout.Infinite)
             Try
                 Counter.InstanceName = value
             Finally
@@ -177,7 +177,7 @@ Public Class PerformanceCounterMonitor
      Public Property ValuePresentationFormat() As String
         Get
             Dim Format As String = String.Empty
-            Lock.AcquireReaderLock(-1)
+            Lock.AcquireReaderLock(System.Threading.Timeout.Infinite)
             Try
                 Format = _ValuePresentationFormat
             Finally
@@ -186,7 +186,7 @@ Public Class PerformanceCounterMonitor
             Return Format
         End Get
         Set(ByVal value As String)
-            Lock.AcquireWriterLock(-1)
+            Lock.AcquireWriterLock(System.Threading.Timeout.Infinite)
             Try
                 _ValuePresentationFormat = value
             Finally
@@ -212,7 +212,7 @@ Public Class PerformanceCounterMonitor
 #Region "Target Machine Configuration"
     Protected Overrides Sub OnTargetMachineChanged()
         ' Writer lock because changing the machine alters the counter that readers and polls use.
-        Lock.AcquireWriterLock(-1)
+        Lock.AcquireWriterLock(System.Threading.Timeout.Infinite)
         Try
             ' No address and "localhost" both mean this machine; any other address is passed to
             ' the counter unchanged.

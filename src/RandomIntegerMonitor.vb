@@ -75,7 +75,7 @@ Public Class RandomIntegerMonitor
     Public Property Minimum() As Integer
         Get
             Dim MinValue As Integer = 1
-            Lock.AcquireReaderLock(-1)
+            Lock.AcquireReaderLock(System.Threading.Timeout.Infinite)
             Try
                 MinValue = _Minimum
             Finally
@@ -84,7 +84,7 @@ Public Class RandomIntegerMonitor
             Return MinValue
         End Get
         Set(ByVal value As Integer)
-            Lock.AcquireWriterLock(-1)
+            Lock.AcquireWriterLock(System.Threading.Timeout.Infinite)
             Try
                 _Minimum = value
             Finally
@@ -102,7 +102,7 @@ Public Class RandomIntegerMonitor
     Public Property Maximum() As Integer
         Get
             Dim MaxValue As Integer = 10
-            Lock.AcquireReaderLock(-1)
+            Lock.AcquireReaderLock(System.Threading.Timeout.Infinite)
             Try
                 MaxValue = _Maximum
             Finally
@@ -111,7 +111,7 @@ Public Class RandomIntegerMonitor
             Return MaxValue
         End Get
         Set(ByVal value As Integer)
-            Lock.AcquireWriterLock(-1)
+            Lock.AcquireWriterLock(System.Threading.Timeout.Infinite)
             Try
                 _Maximum = value
             Finally

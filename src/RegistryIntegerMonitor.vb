@@ -71,7 +71,7 @@ Public Class RegistryIntegerMonitor
      Public Property [Key]() As RegistryKey
         Get
             Dim RegistryKey As RegistryKey = Nothing
-            Lock.AcquireReaderLock(-1)
+            Lock.AcquireReaderLock(Timeout.Infinite)
             Try
                 RegistryKey = _Key
             Finally
@@ -80,7 +80,7 @@ Public Class RegistryIntegerMonitor
             Return RegistryKey
         End Get
         Set(ByVal value As RegistryKey)
-            Lock.AcquireWriterLock(-1)
+            Lock.AcquireWriterLock(Timeout.Infinite)
             Try
                 ' Each setter validates only when the other half is set, so the pair is checked by
                 ' whichever is assigned second. On deserialization KeyString precedes ValueName in
@@ -122,7 +122,7 @@ Public Class RegistryIntegerMonitor
      Public Property ValueName() As String
         Get
             Dim RegistryValueName As String = String.Empty
-            Lock.AcquireReaderLock(-1)
+            Lock.AcquireReaderLock(Timeout.Infinite)
             Try
                 RegistryValueName = _ValueName
             Finally
@@ -131,7 +131,7 @@ Public Class RegistryIntegerMonitor
             Return RegistryValueName
         End Get
         Set(ByVal value As String)
-            Lock.AcquireReaderLock(-1)
+            Lock.AcquireReaderLock(Timeout.Infinite)
             Try
                 If [Key] IsNot Nothing Then ValidateValueKind([Key], value)
                 _ValueName = value

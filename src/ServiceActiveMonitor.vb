@@ -56,7 +56,7 @@ Public Class ServiceActiveMonitor
     Public Property ServiceName() As String
         Get
             Dim DisplayName As String = String.Empty
-            Lock.AcquireReaderLock(-1)
+            Lock.AcquireReaderLock(Timeout.Infinite)
             Try
                 DisplayName = _ServiceName
             Finally
@@ -65,7 +65,7 @@ Public Class ServiceActiveMonitor
             Return DisplayName
         End Get
         Set(ByVal value As String)
-            Lock.AcquireWriterLock(-1)
+            Lock.AcquireWriterLock(Timeout.Infinite)
             Try
                 _ServiceName = value
                 ' The controller must exist before its name is set; InitialiseService also applies
@@ -91,7 +91,7 @@ Public Class ServiceActiveMonitor
     Public Property ServiceCode() As String
         Get
             Dim DisplayName As String = String.Empty
-            Lock.AcquireReaderLock(-1)
+            Lock.AcquireReaderLock(Timeout.Infinite)
             Try
                 DisplayName = _ServiceCode
             Finally
@@ -100,7 +100,7 @@ Public Class ServiceActiveMonitor
             Return DisplayName
         End Get
         Set(ByVal value As String)
-            Lock.AcquireWriterLock(-1)
+            Lock.AcquireWriterLock(Timeout.Infinite)
             Try
                 _ServiceCode = value
                 InitialiseService()
@@ -167,7 +167,7 @@ Public Class ServiceActiveMonitor
         TargetService()
     End Sub
     Private Sub TargetService()
-        Lock.AcquireWriterLock(-1)
+        Lock.AcquireWriterLock(Timeout.Infinite)
         Try
             ' Service stays Nothing until a code or name is first set; InitialiseService calls
             ' this again then, so an earlier machine change is still applied.
@@ -189,7 +189,7 @@ Public Class ServiceActiveMonitor
     Private Property Service() As ServiceController
         Get
             Dim ServiceController As ServiceController = Nothing
-            Lock.AcquireReaderLock(-1)
+            Lock.AcquireReaderLock(Timeout.Infinite)
             Try
                 ServiceController = _Service
             Finally
@@ -198,7 +198,7 @@ Public Class ServiceActiveMonitor
             Return ServiceController
         End Get
         Set(ByVal value As ServiceController)
-            Lock.AcquireWriterLock(-1)
+            Lock.AcquireWriterLock(Timeout.Infinite)
             Try
                 _Service = value
             Finally
@@ -207,7 +207,7 @@ Public Class ServiceActiveMonitor
         End Set
     End Property
     Private Sub InitialiseService()
-        Lock.AcquireWriterLock(-1)
+        Lock.AcquireWriterLock(Timeout.Infinite)
         Try
             If Service Is Nothing Then
                 Service = New ServiceController
@@ -231,9 +231,9 @@ Public Class ServiceActiveMonitor
         ' one, so a code or name already set is kept.
         If String.IsNullOrEmpty(_ServiceCode) Then _ServiceCode = UpdatingText
         If String.IsNullOrEmpty(_ServiceName) Then _ServiceName = UpdatingText
-        ' Fires once after half a second, since a period of -1 ms disables repeats. Calls within
+        ' Fires once after half a second, since an infinite period disables repeats. Calls within
         ' that half second push it back, so a burst of changes yields one refresh.
-        ServiceRefreshTimer.Change(TimeSpan.FromSeconds(0.5), TimeSpan.FromMilliseconds(-1))
+        ServiceRefreshTimer.Change(TimeSpan.FromSeconds(0.5), Timeout.InfiniteTimeSpan)
     End Sub
     Private Sub RefreshService()
         ' Zero timeout: if a refresh is already running, this one is skipped rather than queued.
@@ -247,7 +247,7 @@ Public Class ServiceActiveMonitor
                 Dim Running As Boolean = [Value]
                 Dim PropertiesChanged As New List(Of String)
                 Dim Ex As Exception = Nothing
-                Lock.AcquireReaderLock(-1)
+                Lock.AcquireReaderLock(Timeout.Infinite)
                 Try
                     ' Results from a controller that is no longer current are discarded.
                     If Controller Is Service Then
@@ -274,7 +274,7 @@ Public Class ServiceActiveMonitor
                 ' value.
                 If Ex IsNot Nothing Then
                     'Get rid of any updating strings, under the lock that the setters take
-                    Lock.AcquireWriterLock(-1)
+                    Lock.AcquireWriterLock(Timeout.Infinite)
                     Try
                         If _ServiceCode = UpdatingText Then
                             _ServiceCode = String.Empty

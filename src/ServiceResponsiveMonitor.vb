@@ -136,7 +136,7 @@ Imports System.ComponentModel
     ''' held. ReaderWriterLock allows a writer to take the reader lock too.
     ''' </summary>
     Private Sub CancelActiveConnection()
-        Lock.AcquireReaderLock(-1)
+        Lock.AcquireReaderLock(System.Threading.Timeout.Infinite)
         Try
 
             If ActiveConnection IsNot Nothing Then
@@ -347,7 +347,7 @@ Imports System.ComponentModel
     <Description("The timeout for socket operations."), DisplayName("Connection Timeout"), Category("Advanced"), DataMember(), SortOrder(1000000)> Public Property ConnectionTimeout() As TimeSpan
         Get
             Dim ConnectionTimeoutSnapshot As TimeSpan = TimeSpan.FromSeconds(80)
-            Lock.AcquireReaderLock(-1)
+            Lock.AcquireReaderLock(System.Threading.Timeout.Infinite)
             Try
                 ConnectionTimeoutSnapshot = _ConnectionTimeout
             Finally
@@ -356,7 +356,7 @@ Imports System.ComponentModel
             Return ConnectionTimeoutSnapshot
         End Get
         Set(ByVal value As TimeSpan)
-            Lock.AcquireWriterLock(-1)
+            Lock.AcquireWriterLock(System.Threading.Timeout.Infinite)
             Try
                 _ConnectionTimeout = value
                 Me.CancelActiveConnection()
@@ -371,7 +371,7 @@ Imports System.ComponentModel
     <Description("The port on which to connect."), SortOrder(2000), Category("Connection"), DataMember()> Public Property Port() As Integer
         Get
             Dim PortSnapshot As Integer = 0
-            Lock.AcquireReaderLock(-1)
+            Lock.AcquireReaderLock(System.Threading.Timeout.Infinite)
             Try
                 PortSnapshot = _Port
             Finally
@@ -380,7 +380,7 @@ Imports System.ComponentModel
             Return PortSnapshot
         End Get
         Set(ByVal value As Integer)
-            Lock.AcquireWriterLock(-1)
+            Lock.AcquireWriterLock(System.Threading.Timeout.Infinite)
             Try
                 _Port = value
                 Me.CancelActiveConnection()
@@ -395,7 +395,7 @@ Imports System.ComponentModel
     <Description("A command sequence to send to the service after connection (optional)."), SortOrder(1000001), Category("Advanced"), DataMember(), Height(100)> Public Property Script() As String
         Get
             Dim ScriptSnapshot As String = String.Empty
-            Lock.AcquireReaderLock(-1)
+            Lock.AcquireReaderLock(System.Threading.Timeout.Infinite)
             Try
                 ScriptSnapshot = _Script
             Finally
@@ -404,7 +404,7 @@ Imports System.ComponentModel
             Return ScriptSnapshot
         End Get
         Set(ByVal value As String)
-            Lock.AcquireWriterLock(-1)
+            Lock.AcquireWriterLock(System.Threading.Timeout.Infinite)
             Try
                 _Script = value
                 Me.CancelActiveConnection()
@@ -419,7 +419,7 @@ Imports System.ComponentModel
     <Description("A pattern that the response is expected to match."), SortOrder(1000002), Category("Advanced"), DataMember(), DisplayName("Expected Response ")> Public Property ExpectedResponse() As FilterSettings
         Get
             Dim RX As FilterSettings = Nothing
-            Lock.AcquireReaderLock(-1)
+            Lock.AcquireReaderLock(System.Threading.Timeout.Infinite)
             Try
                 RX = _ExpectedResponse
             Finally
@@ -428,7 +428,7 @@ Imports System.ComponentModel
             Return RX
         End Get
         Set(ByVal value As FilterSettings)
-            Lock.AcquireWriterLock(-1)
+            Lock.AcquireWriterLock(System.Threading.Timeout.Infinite)
             Try
                 _ExpectedResponse = value
                 Me.CancelActiveConnection()
@@ -447,13 +447,13 @@ Imports System.ComponentModel
     <DataMember(), Browsable(False)> Public Property UseExpectedResponse() As Boolean
         Get
             Dim UseExpectedResponseSnapshot As Boolean = False
-            Using Locker As New ReaderWriterLockAcquirer(Me.Lock, AcquisitionMode.Reading, -1)
+            Using Locker As New ReaderWriterLockAcquirer(Me.Lock, AcquisitionMode.Reading, System.Threading.Timeout.Infinite)
                 UseExpectedResponseSnapshot = _UseExpectedResponse
             End Using
             Return UseExpectedResponseSnapshot
         End Get
         Set(ByVal value As Boolean)
-            Using Locker As New ReaderWriterLockAcquirer(Me.Lock, AcquisitionMode.Writing, -1)
+            Using Locker As New ReaderWriterLockAcquirer(Me.Lock, AcquisitionMode.Writing, System.Threading.Timeout.Infinite)
                 _UseExpectedResponse = value
             End Using
             Me.RaisePropertyChanged("UseExpectedResponse")
@@ -464,7 +464,7 @@ Imports System.ComponentModel
     <Description("The address family to use for the connection."), SortOrder(2001), DisplayName("Address Family"), Category("Connection"), DataMember()> Public Property AddressFamily() As System.Net.Sockets.AddressFamily
         Get
             Dim AddressFamilySnapshot As Net.Sockets.AddressFamily = Net.Sockets.AddressFamily.InterNetwork
-            Lock.AcquireReaderLock(-1)
+            Lock.AcquireReaderLock(System.Threading.Timeout.Infinite)
             Try
                 AddressFamilySnapshot = _AddressFamily
             Finally
@@ -473,7 +473,7 @@ Imports System.ComponentModel
             Return AddressFamilySnapshot
         End Get
         Set(ByVal value As System.Net.Sockets.AddressFamily)
-            Lock.AcquireWriterLock(-1)
+            Lock.AcquireWriterLock(System.Threading.Timeout.Infinite)
             Try
                 _AddressFamily = value
                 Me.CancelActiveConnection()
@@ -488,7 +488,7 @@ Imports System.ComponentModel
     <Description("The protocol with which to connect."), SortOrder(2002), Category("Connection"), DataMember()> Public Property Protocol() As System.Net.Sockets.ProtocolType
         Get
             Dim ProtocolSnapshot As Net.Sockets.ProtocolType = Net.Sockets.ProtocolType.Tcp
-            Lock.AcquireReaderLock(-1)
+            Lock.AcquireReaderLock(System.Threading.Timeout.Infinite)
             Try
                 ProtocolSnapshot = _Protocol
             Finally
@@ -497,7 +497,7 @@ Imports System.ComponentModel
             Return _Protocol
         End Get
         Set(ByVal value As System.Net.Sockets.ProtocolType)
-            Lock.AcquireWriterLock(-1)
+            Lock.AcquireWriterLock(System.Threading.Timeout.Infinite)
             Try
                 _Protocol = value
                 Me.CancelActiveConnection()

@@ -79,7 +79,7 @@ Public MustInherit Class TriggerAction
     End Sub
 
     Public Sub AddTrigger(Trigger As AlertingComponent)
-        Me.Lock.AcquireWriterLock(-1)
+        Me.Lock.AcquireWriterLock(System.Threading.Timeout.Infinite)
         Try
             Me.Triggers.Add(Trigger)
             Me.RaiseTriggerAdded(Trigger)
@@ -91,7 +91,7 @@ Public MustInherit Class TriggerAction
         AddHandler Trigger.AlertRaised, AddressOf Me.HandleAlertRaised
     End Sub
     Public Sub RemoveTrigger(Trigger As AlertingComponent)
-        Me.Lock.AcquireWriterLock(-1)
+        Me.Lock.AcquireWriterLock(System.Threading.Timeout.Infinite)
         Try
             Me.Triggers.Remove(Trigger)
             Me.RaiseTriggerRemoved(Trigger)
@@ -104,7 +104,7 @@ Public MustInherit Class TriggerAction
     End Sub
     Public Function HasTrigger(Trigger As AlertingComponent) As Boolean
         Dim HasElement = False
-        Me.Lock.AcquireWriterLock(-1)
+        Me.Lock.AcquireWriterLock(System.Threading.Timeout.Infinite)
         Try
             HasElement = Me.Triggers.Contains(Trigger)
         Finally
@@ -113,7 +113,7 @@ Public MustInherit Class TriggerAction
         Return HasElement
     End Function
     Public Sub ClearTriggers()
-        Me.Lock.AcquireWriterLock(-1)
+        Me.Lock.AcquireWriterLock(System.Threading.Timeout.Infinite)
         Try
             ' TriggerRemoved handlers run while the writer lock is held, so other threads
             ' block until they return.
@@ -127,7 +127,7 @@ Public MustInherit Class TriggerAction
         End Try
     End Sub
     Public Function GetCurrentTriggers() As List(Of AlertingComponent)
-        Me.Lock.AcquireReaderLock(-1)
+        Me.Lock.AcquireReaderLock(System.Threading.Timeout.Infinite)
         Try
             ' Returns a copy, so callers can iterate without holding the lock while triggers
             ' change.

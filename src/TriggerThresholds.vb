@@ -258,15 +258,15 @@ Public MustInherit Class TriggerThresholds
             ' The timer is kept after it fires, so later violations do not restart the grace
             ' period. ThresholdsViolated is raised once per episode.
             If DelayTimer Is Nothing Then
-                ' A period of -1 ms means the timer fires once, after Delay. A negative Delay
-                ' other than -1 ms makes the Timer constructor throw. A callback whose timer
-                ' was stopped meanwhile changes nothing.
+                ' An infinite period means the timer fires once, after Delay. A negative Delay
+                ' other than the infinite one makes the Timer constructor throw. A callback
+                ' whose timer was stopped meanwhile changes nothing.
                 Dim NewTimer As Timer = Nothing
                 NewTimer = New Timer(Sub()
                                          SyncLock DelayLock
                                              If DelayTimer Is NewTimer Then Satisfied = False
                                          End SyncLock
-                                     End Sub, Nothing, Delay, TimeSpan.FromMilliseconds(-1))
+                                     End Sub, Nothing, Delay, Timeout.InfiniteTimeSpan)
                 DelayTimer = NewTimer
             End If
         End SyncLock
@@ -277,7 +277,7 @@ Public MustInherit Class TriggerThresholds
             If DelayTimer IsNot Nothing Then
                 ' An infinite due time and period stop any further scheduled callbacks before the
                 ' timer is released.
-                DelayTimer.Change(TimeSpan.FromMilliseconds(-1), TimeSpan.FromMilliseconds(-1))
+                DelayTimer.Change(Timeout.InfiniteTimeSpan, Timeout.InfiniteTimeSpan)
                 DelayTimer = Nothing
 
                 ' This is reached only when a delay was started. A satisfying value with nothing

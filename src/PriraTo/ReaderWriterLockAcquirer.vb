@@ -10,7 +10,7 @@ Namespace Global.PriraTo.Threading
 
     ''' <summary>
     ''' Takes a reader or writer lock on construction and releases it on Dispose, for use in a
-    ''' Using block. The timeout is in milliseconds; -1 waits without limit.
+    ''' Using block. The timeout is in milliseconds; Timeout.Infinite waits without limit.
     ''' </summary>
     Public Class ReaderWriterLockAcquirer
         Implements IDisposable
@@ -18,7 +18,7 @@ Namespace Global.PriraTo.Threading
         Private ReadOnly Lock As System.Threading.ReaderWriterLock
         Private ReadOnly Mode As AcquisitionMode
 
-        Public Sub New(Lock As System.Threading.ReaderWriterLock, Mode As AcquisitionMode, Optional Timeout As Integer = -1)
+        Public Sub New(Lock As System.Threading.ReaderWriterLock, Mode As AcquisitionMode, Optional Timeout As Integer = System.Threading.Timeout.Infinite)
             Me.Lock = Lock
             Me.Mode = Mode
             If Mode = AcquisitionMode.Writing Then
