@@ -138,7 +138,7 @@ Imports System.Runtime.Serialization
             If Not Parent Is Nothing Then
                 Result = Parent.Machine
             Else
-                Result = DirectCast(CObj(Me), Machine)
+                Result = DirectCast(Me, Machine)
             End If
 
             Return Result

@@ -95,10 +95,7 @@ Public Class EventLogAction
     ''' </summary>
     Protected Overrides ReadOnly Property NamesOfPropertiesUsedByGeneratedDescription As IEnumerable(Of String)
         Get
-            Dim PropertyNames(0) As String
-            PropertyNames(0) = "Name"
-
-            Return PropertyNames
+            Return New String() {"Name"}
         End Get
     End Property
 

@@ -545,7 +545,6 @@ Public MustInherit Class Monitor
         If AlertingAgent.MonitorPollingEnabled OrElse AlertingAgent.GenerateActivity Then
             ' Event-driven monitors never poll, even if the timer fires.
             If Not ValueChangesAreEventDriven Then
-                Dim LogMessage As String = String.Empty
 
                 ' Aquire poll lock
                 If System.Threading.Monitor.TryEnter(PollLock, 0) Then

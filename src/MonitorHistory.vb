@@ -223,8 +223,7 @@ Public Class MonitorHistory
     Private Shared ReadOnly Property DatabaseConnectionString As String
         Get
             ' One database file holds all monitors' history. Rows are told apart by MonitorId.
-            Dim DbPath As String = DatabasePath
-            Return String.Format("Data Source={0};", DbPath)
+            Return String.Format("Data Source={0};", DatabasePath)
         End Get
     End Property
 

@@ -94,11 +94,7 @@ Public Class RestartService
     Protected Overrides ReadOnly Property NamesOfPropertiesUsedByGeneratedDescription As IEnumerable(Of String)
         Get
             ' Both names are listed because either one can change the generated text.
-            Dim PropertyNames(1) As String
-            PropertyNames(0) = "ServiceName"
-            PropertyNames(1) = "ServiceCode"
-
-            Return PropertyNames
+            Return New String() {"ServiceName", "ServiceCode"}
         End Get
     End Property
 

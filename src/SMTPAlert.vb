@@ -142,10 +142,7 @@ Public Class SMTPAlert
 
     Protected Overrides ReadOnly Property NamesOfPropertiesUsedByGeneratedDescription As IEnumerable(Of String)
         Get
-            Dim UsedPropertyNames(0) As String
-            UsedPropertyNames(0) = "Recipients"
-
-            Return UsedPropertyNames
+            Return New String() {"Recipients"}
         End Get
     End Property
 

@@ -224,7 +224,6 @@ Imports System.ComponentModel
     ''' </summary>
     Private Sub WaitForResponse(ByVal State As ConnectionState)
         If UseExpectedResponse Then
-            Dim ReceivedData As String = String.Empty
             If State.Stopwatch.Elapsed > ConnectionTimeout Then
                 Throw New Exception(ConstructExpectedResponseTimeoutMessage(State))
             End If
@@ -494,7 +493,7 @@ Imports System.ComponentModel
             Finally
                 Lock.ReleaseReaderLock()
             End Try
-            Return _Protocol
+            Return ProtocolSnapshot
         End Get
         Set(ByVal value As System.Net.Sockets.ProtocolType)
             Lock.AcquireWriterLock(System.Threading.Timeout.Infinite)
