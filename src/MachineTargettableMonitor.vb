@@ -44,9 +44,9 @@ Public MustInherit Class MachineTargettableMonitor : Inherits Monitor
         ' Subscribes only when the machine actually changes, so moving within the same machine
         ' adds no second handler.
         If (TargetMachine IsNot Nothing) And (Not TargetMachine Is CurrentTargetMachine) Then
-            If CurrentTargetMachine IsNot Nothing Then RemoveHandler CurrentTargetMachine.PropertyChanged, AddressOf TargetMachineHandlerPropertyChanged
+            If CurrentTargetMachine IsNot Nothing Then RemoveHandler CurrentTargetMachine.PropertyChanged, AddressOf TargetMachinePropertyChanged
             CurrentTargetMachine = TargetMachine
-            AddHandler CurrentTargetMachine.PropertyChanged, AddressOf TargetMachineHandlerPropertyChanged
+            AddHandler CurrentTargetMachine.PropertyChanged, AddressOf TargetMachinePropertyChanged
             ' Monitors are not told of a machine whose address is Nothing.
             If TargetMachine.Address IsNot Nothing Then OnTargetMachineChanged()
         End If
@@ -60,7 +60,7 @@ Public MustInherit Class MachineTargettableMonitor : Inherits Monitor
 
 #End Region
 
-    Private Sub TargetMachineHandlerPropertyChanged(ByVal Sender As Object, ByVal Args As PropertyChangedEventArgs)
+    Private Sub TargetMachinePropertyChanged(ByVal Sender As Object, ByVal Args As PropertyChangedEventArgs)
         Select Case Args.PropertyName
             Case "Address"
                 OnTargetMachineChanged()

@@ -357,10 +357,10 @@ Public Class MonitorHistory
                         Command.Parameters.AddWithValue("@Message", IIf(Message Is Nothing, DBNull.Value, Message))
 
                         ' Enter the alert level if we have set it
-                        Dim ValueNeeded As Boolean = (HistoryEvent.Type = MonitorHistoryEvent.EventType.AlertLowered) Or (HistoryEvent.Type = MonitorHistoryEvent.EventType.AlertRaised)
+                        Dim AlertLevelNeeded As Boolean = (HistoryEvent.Type = MonitorHistoryEvent.EventType.AlertLowered) Or (HistoryEvent.Type = MonitorHistoryEvent.EventType.AlertRaised)
                         ' Only alert events store a level. For other events NULL is written, and
                         ' it loads back as Acceptable.
-                        Command.Parameters.AddWithValue("@AlertLevel", IIf(ValueNeeded, HistoryEvent.AlertLevel, DBNull.Value))
+                        Command.Parameters.AddWithValue("@AlertLevel", IIf(AlertLevelNeeded, HistoryEvent.AlertLevel, DBNull.Value))
 
                         ' Execute
                         Command.ExecuteNonQuery()
@@ -388,13 +388,13 @@ Public Class MonitorHistory
         If TimeSinceLastPurge > HistoryGranularity Then
             LastPurgeTime = DateTime.UtcNow
             Dim EarliestRetainedTime As DateTime = DateTime.UtcNow - HistoryRetentionPeriod
-            Dim FirstRetainedEventCondition = Function(e As MonitorHistoryEvent) e.Time < EarliestRetainedTime
+            Dim PurgedEventCondition = Function(e As MonitorHistoryEvent) e.Time < EarliestRetainedTime
             Using LockToken As New ReaderWriterLockAcquirer(Lock, AcquisitionMode.Writing)
                 ' If the first event is not too old, just exit
-                If History.FirstOrDefault(FirstRetainedEventCondition) IsNot Nothing Then
+                If History.FirstOrDefault(PurgedEventCondition) IsNot Nothing Then
                     ' We are definitely purging at least one item
-                    Dim PurgedEvents As New List(Of MonitorHistoryEvent)(History.TakeWhile(FirstRetainedEventCondition))
-                    History = New List(Of MonitorHistoryEvent)(History.SkipWhile(FirstRetainedEventCondition))
+                    Dim PurgedEvents As New List(Of MonitorHistoryEvent)(History.TakeWhile(PurgedEventCondition))
+                    History = New List(Of MonitorHistoryEvent)(History.SkipWhile(PurgedEventCondition))
 
                     ' Indicate that events were purged
                     PurgedEvents.ForEach(AddressOf RaiseHistoryEventPurged)

@@ -90,14 +90,14 @@ Public Class ServiceActiveMonitor
     SortOrder(2000)> _
     Public Property ServiceCode() As String
         Get
-            Dim DisplayName As String = String.Empty
+            Dim Code As String = String.Empty
             Lock.AcquireReaderLock(Timeout.Infinite)
             Try
-                DisplayName = _ServiceCode
+                Code = _ServiceCode
             Finally
                 Lock.ReleaseReaderLock()
             End Try
-            Return DisplayName
+            Return Code
         End Get
         Set(ByVal value As String)
             Lock.AcquireWriterLock(Timeout.Infinite)

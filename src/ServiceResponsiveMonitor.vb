@@ -417,14 +417,14 @@ Imports System.ComponentModel
     Private _ExpectedResponse As New FilterSettings
     <Description("A pattern that the response is expected to match."), SortOrder(1000002), Category("Advanced"), DataMember(), DisplayName("Expected Response ")> Public Property ExpectedResponse() As FilterSettings
         Get
-            Dim RX As FilterSettings = Nothing
+            Dim ExpectedResponseSnapshot As FilterSettings = Nothing
             Lock.AcquireReaderLock(System.Threading.Timeout.Infinite)
             Try
-                RX = _ExpectedResponse
+                ExpectedResponseSnapshot = _ExpectedResponse
             Finally
                 Lock.ReleaseReaderLock()
             End Try
-            Return RX
+            Return ExpectedResponseSnapshot
         End Get
         Set(ByVal value As FilterSettings)
             Lock.AcquireWriterLock(System.Threading.Timeout.Infinite)
